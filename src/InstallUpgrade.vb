@@ -170,6 +170,17 @@ Public NotInheritable Class WebServer
     End Sub
 
 
+    ''' <summary>
+    ''' Opens the server's configuration, applies the change and commits it.
+    ''' </summary>
+    Friend Shared Sub Commit(change As Action(Of ServerManager))
+        Using manager As New ServerManager()
+            change(manager)
+            manager.CommitChanges()
+        End Using
+    End Sub
+
+
     Private Sub OnPropertyChanged(propName As String)
         RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(propName))
     End Sub
@@ -226,6 +237,203 @@ Public NotInheritable Class WebSite
         If String.IsNullOrWhiteSpace(result) Then result = Environment.ExpandEnvironmentVariables("%SystemDrive%\inetpub\wwwroot")
 
         Return result
+    End Function
+
+End Class
+
+
+Public NotInheritable Class WebAppPool
+
+    Public ReadOnly Property Name As String
+    Public ReadOnly Property Username As String
+
+
+    Friend Sub New(pool As ApplicationPool)
+        Name = pool.Name
+        ' A specific user shows its account; a built-in identity shows its name.
+        If pool.ProcessModel.IdentityType = ProcessModelIdentityType.SpecificUser Then
+            Username = pool.ProcessModel.UserName
+        Else
+            Username = pool.ProcessModel.IdentityType.ToString()
+        End If
+    End Sub
+
+
+    ''' <summary>
+    ''' A pool of the kind WebServer offers, running as the given account, else as Network Service.
+    ''' </summary>
+    Friend Shared Sub Create(name As String, username As String, password As String)
+        WebServer.Commit(
+            Sub(manager)
+                Dim pool = manager.ApplicationPools.Add(name)
+                Configure(pool)
+                If String.IsNullOrWhiteSpace(username) Then
+                    pool.ProcessModel.IdentityType = ProcessModelIdentityType.NetworkService
+                Else
+                    pool.ProcessModel.IdentityType = ProcessModelIdentityType.SpecificUser
+                    pool.ProcessModel.UserName = username
+                    pool.ProcessModel.Password = password
+                End If
+            End Sub)
+    End Sub
+
+
+    Friend Shared Sub Remove(name As String)
+        WebServer.Commit(Sub(manager) manager.ApplicationPools.Remove(manager.ApplicationPools(name)))
+    End Sub
+
+
+    Friend Shared Sub Start(name As String)
+        WebServer.Commit(Sub(manager) manager.ApplicationPools(name).Start())
+    End Sub
+
+
+    Friend Shared Sub [Stop](name As String)
+        WebServer.Commit(Sub(manager) manager.ApplicationPools(name).Stop())
+    End Sub
+
+
+    ''' <summary>
+    ''' Brings an existing pool to the runtime and pipeline that Create sets; its identity stays.
+    ''' </summary>
+    Friend Shared Sub Update(name As String)
+        WebServer.Commit(Sub(manager) Configure(manager.ApplicationPools(name)))
+    End Sub
+
+
+    Private Shared Sub Configure(pool As ApplicationPool)
+        pool.ManagedRuntimeVersion = "v4.0"
+        pool.ManagedPipelineMode = ManagedPipelineMode.Integrated
+    End Sub
+
+End Class
+
+
+''' <summary>
+''' The offered pools by name, ignoring case as IIS does.
+''' </summary>
+Public NotInheritable Class WebAppPools
+    Inherits Dictionary(Of String, WebAppPool)
+
+    Friend Sub New(pools As IEnumerable(Of WebAppPool))
+        MyBase.New(StringComparer.OrdinalIgnoreCase)
+        For Each pool In pools
+            Add(pool.Name, pool)
+        Next
+    End Sub
+
+End Class
+
+
+Public NotInheritable Class WebApp
+
+    ''' <summary>
+    ''' The name under which the setup writes the application's connection string.
+    ''' </summary>
+    Private Const CONNECTION_NAME = "VeldemexPlatform"
+
+    ''' <summary>
+    ''' The printable characters that cannot stand in a folder or IIS application name.
+    ''' </summary>
+    Friend Shared ReadOnly InvalidPathChars As Char() = "\/:*?""<>|".ToCharArray()
+
+    Public ReadOnly Property Name As String
+    Public ReadOnly Property Path As String
+    Public ReadOnly Property Pool As WebAppPool
+    Friend ReadOnly Property ConnectionString As String
+
+    ''' <summary>
+    ''' Only an application this setup installed holds its connection string, so a site's root
+    ''' application is not offered for upgrade.
+    ''' </summary>
+    Friend ReadOnly Property IsValid As Boolean
+        Get
+            Return Not String.IsNullOrWhiteSpace(ConnectionString)
+        End Get
+    End Property
+
+
+    Friend Sub New(siteApp As Microsoft.Web.Administration.Application, pool As WebAppPool)
+        Name = siteApp.Path.Substring(1)
+        Path = Environment.ExpandEnvironmentVariables(siteApp.VirtualDirectories("/").PhysicalPath)
+        Me.Pool = pool
+        ConnectionString = OpenConfig(Path).ConnectionStrings.ConnectionStrings(CONNECTION_NAME)?.ConnectionString
+    End Sub
+
+
+    ''' <summary>
+    ''' Fills what the upgrade reads and no upgrade page asks for: the name, the database and the
+    ''' authentication mode that PDSEC wrote into the application's settings.
+    ''' </summary>
+    Friend Sub Populate(setup As Setup)
+        setup.Application.AppName = Name
+
+        Dim builder As New System.Data.SqlClient.SqlConnectionStringBuilder(ConnectionString)
+        setup.Database.Server = builder.DataSource
+        setup.Database.Database = builder.InitialCatalog
+
+        Dim settings = OpenConfig(Path).AppSettings.Settings
+        Dim mode = settings("AuthMode")?.Value
+        setup.Application.IsAzureAuth = String.Equals(mode, "azure", StringComparison.OrdinalIgnoreCase)
+        setup.Application.IsLocalAuth = String.Equals(mode, "local", StringComparison.OrdinalIgnoreCase)
+        setup.Application.IsWindowsAuth = Not setup.Application.IsAzureAuth AndAlso Not setup.Application.IsLocalAuth
+        setup.Application.ApplicationID = settings("AppID")?.Value
+        setup.Application.TenantID = settings("TenantID")?.Value
+        setup.Application.ProxyURL = settings("ProxyURL")?.Value
+        setup.Application.ProxyPort = settings("ProxyPort")?.Value
+        setup.Application.ProxyUsername = settings("ProxyUsername")?.Value
+        setup.Application.ProxyPassword = settings("ProxyPassword")?.Value
+    End Sub
+
+
+    ''' <summary>
+    ''' Adds "/appName" to the site and writes the connection string into the web.config that the
+    ''' extracted files hold.
+    ''' </summary>
+    Friend Shared Sub Create(siteName As String, appName As String, physicalPath As String, poolName As String, connectionString As String)
+        WebServer.Commit(
+            Sub(manager)
+                Dim siteApp = manager.Sites(siteName).Applications.Add($"/{appName}", physicalPath)
+                siteApp.ApplicationPoolName = poolName
+            End Sub)
+        WriteConnectionString(physicalPath, connectionString)
+    End Sub
+
+
+    Friend Shared Sub Remove(siteName As String, appName As String)
+        WebServer.Commit(
+            Sub(manager)
+                Dim apps = manager.Sites(siteName).Applications
+                apps.Remove(apps($"/{appName}"))
+            End Sub)
+    End Sub
+
+
+    ''' <summary>
+    ''' The upgrade has extracted a fresh web.config into app.Path: the application's connection
+    ''' string goes back into it.
+    ''' </summary>
+    Friend Shared Sub Update(siteName As String, appName As String, app As WebApp)
+        WriteConnectionString(app.Path, app.ConnectionString)
+    End Sub
+
+
+    Private Shared Sub WriteConnectionString(folder As String, connectionString As String)
+        Dim config = OpenConfig(folder)
+        Dim strings = config.ConnectionStrings.ConnectionStrings
+        strings.Remove(CONNECTION_NAME)
+        strings.Add(New System.Configuration.ConnectionStringSettings(CONNECTION_NAME, connectionString, "System.Data.SqlClient"))
+        config.Save()
+    End Sub
+
+
+    ''' <summary>
+    ''' The folder's web.config, read without the IIS configuration system.
+    ''' </summary>
+    Private Shared Function OpenConfig(folder As String) As System.Configuration.Configuration
+        Dim map As New WebConfigurationFileMap()
+        map.VirtualDirectories.Add("/", New VirtualDirectoryMapping(folder, True))
+        Return WebConfigurationManager.OpenMappedWebConfiguration(map, "/")
     End Function
 
 End Class
