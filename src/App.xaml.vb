@@ -20,7 +20,7 @@ Class App
     Private Sub UnhandledException(sender As Object, e As Windows.Threading.DispatcherUnhandledExceptionEventArgs)
         LogError(e.Exception)
         MessageBox.Show($"Unhandled Exception: {e.Exception.Message}", "Error", MessageBoxButton.OK, MessageBoxImage.Error)
-        System.Environment.Exit(0)
+        System.Environment.Exit(1)
     End Sub
     Friend Shared Sub LogError(ex As Exception)
         IO.File.AppendAllText(LogFilePath, $"{vbCrLf}{ex.ToString}{vbCrLf}")

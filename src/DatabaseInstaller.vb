@@ -196,7 +196,7 @@ Public NotInheritable Class DatabaseInstaller
         ' The three-argument Add opens a section with its header in column 0.
         grid.Add("Connection", "Authentication", CS_Auth)
         ' An existing pool is read at PoolIndex, which must be a valid index into Web.Pools.
-        If Me.Setup.Application.CreatePool Then
+        If Me.Setup.Application.CreatePool OrElse CS_SqlAuth Then
             grid.Add("Username", CS_User)
         Else
             grid.Add("Identity", Me.Setup.Web.Pools(Me.Setup.Application.PoolIndex).Username)

@@ -90,6 +90,8 @@ Friend MustInherit Class ToolBase
                 proc.WaitForExit(PROCESS_TIMEOUT)
                 Throw New Exception($"{ToolName} process timed out.")
             End If
+            ' The timed wait can return before the async output is read; this wait drains it.
+            If redirect Then proc.WaitForExit()
 
             Return proc.ExitCode
         End Using
