@@ -36,7 +36,7 @@ Public NotInheritable Class DatabaseInstaller
     End Sub
 
     ' **********************************************************************
-    '  Properites
+    '  Properties
     ' **********************************************************************
 
     Public Property Server As String
@@ -56,7 +56,7 @@ Public NotInheritable Class DatabaseInstaller
             OnPropertyChanged("Database")
         End Set
         Get
-            Return If(_databaseName, [String].Empty)
+            Return If(_databaseName, String.Empty)
         End Get
     End Property
 
