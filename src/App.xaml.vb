@@ -29,11 +29,11 @@ Class App
         IO.File.AppendAllText(LogFilePath, $"{text}{vbCrLf}")
     End Sub
     Public Shared Function GetVersion() As Version
-        Dim FVI = System.Diagnostics.FileVersionInfo.GetVersionInfo(GetType(App).Assembly.Location.ToString)
-        Dim vObj = New Version(FVI.FileVersion)
-        Dim vBase = GetBaseVersion()
-        If vObj <= vBase Then vObj = vBase
-        Return vObj
+        Dim versionInfo = System.Diagnostics.FileVersionInfo.GetVersionInfo(GetType(App).Assembly.Location)
+        Dim fileVersion = New Version(versionInfo.FileVersion)
+        Dim baseVersion = GetBaseVersion()
+        If fileVersion <= baseVersion Then fileVersion = baseVersion
+        Return fileVersion
     End Function
     Private Shared Function GetBaseVersion() As Version
         Dim attrs = System.Reflection.CustomAttributeExtensions.GetCustomAttributes(Of System.Reflection.AssemblyMetadataAttribute)(GetType(App).Assembly)
